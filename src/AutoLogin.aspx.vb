@@ -428,7 +428,7 @@ Public Class AutoLogin
     '傳入Email位址，
     Private Function GetDALRIVIKPersonalData(parEMail As String) As DataTable
 
-        Dim cn As String = Configuration.ConfigurationManager.AppSettings("EmpDataSqlDbCn")
+        Dim cn As String = System.Configuration.ConfigurationManager.AppSettings("EmpDataSqlDbCn")
         Dim sql As String
         Dim Tm As DataTable
 
