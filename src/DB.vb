@@ -1,5 +1,3 @@
-Imports ToolsFun
-
 Namespace Global.DB.SystemData.DAT
     Public Class SysDataDT
         ' parIDType 0 = usrAlias, 1 = usrUserID; the password is checked only when parCheckPwd

@@ -1,11 +1,6 @@
 ' Stand-in for the two servers tmAct's sign-in needs and that can't be had here:
 ' the agency's SSO portal (HTTP, 127.0.0.1:8081) and SQL Server (TDS, 127.0.0.1:1433, one SQLite file a database).
 ' Arguments: data folder, portal keys file, then NAME=script.sql+script.sql for each database, made anew at start.
-Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Text
-Imports Microsoft.Data.Sqlite
 
 Module Servers
     Dim DataDir As String
