@@ -91,7 +91,12 @@ Module Servers
                                 If length <> &HFFFF Then value = Encoding.Unicode.GetString(msg, p + 10, length) Else length = 0
                                 p += 10 + length
                             ElseIf msg(p) = &H26 Then
-                                If msg(p + 2) > 0 Then value = BitConverter.ToInt64(msg.Skip(p + 3).Take(msg(p + 2)).Concat(New Byte(7) {}).ToArray(), 0)
+                                Select Case msg(p + 2)
+                                    Case 1 : value = CLng(msg(p + 3))
+                                    Case 2 : value = BitConverter.ToInt16(msg, p + 3)
+                                    Case 4 : value = BitConverter.ToInt32(msg, p + 3)
+                                    Case 8 : value = BitConverter.ToInt64(msg, p + 3)
+                                End Select
                                 p += 3 + msg(p + 2)
                             Else
                                 Throw New NotSupportedException("TDS type " & msg(p))
