@@ -18,6 +18,10 @@ Public Class SignInTests
     Sub Person(Optional mapped As Boolean = True)
         Db("HR", $"Insert Into view_photomember Values ('p{Id}@agency.example', 'h{Id}', 'Name {Id}')")
         If mapped Then Db("tmAct", $"Insert Into codExchangeDepCode Values ('h{Id}', 'u{Id}', 42); Insert Into basDep Values ('u{Id}', 'Unit {Id}')")
+        Key()
+    End Sub
+
+    Sub Key()
         File.AppendAllText(Path.Combine(Root, "run", "keys.txt"), $"k{Id} p{Id}|ID{Id}" & vbLf)
     End Sub
 
@@ -66,7 +70,7 @@ Public Class SignInTests
     <InlineData("unmapped department", "在預算控管系統設定檔內，找不到 h")>
     Sub RefusalIsShownAndLogged(refusal As String, message As String)
         If refusal = "unmapped department" Then Person(False)
-        If refusal = "no HR record" Then File.AppendAllText(Path.Combine(Root, "run", "keys.txt"), $"k{Id} p{Id}|ID{Id}" & vbLf)
+        If refusal = "no HR record" Then Key()
         Dim log = Path.Combine(Root, "src", "SQL.txt")
         Dim before = If(File.Exists(log), File.ReadAllText(log).Length, 0)
         Dim response = SignIn("k" & Id)

@@ -35,11 +35,13 @@ Module Servers
         Do
             Dim ctx = http.GetContext()
             Dim answer = ""
-            For Each line In File.ReadAllLines(keysFile)
-                Dim p = line.Split(" "c, 2)
-                If Not line.StartsWith("#") AndAlso p.Length = 2 AndAlso p(0) = ctx.Request.QueryString("SSOkey") AndAlso
-                   ctx.Request.Url.AbsolutePath = "/PortalSSO/CheckKey" Then answer = Convert.ToBase64String(Encoding.UTF8.GetBytes(p(1)))
-            Next
+            Dim key = ctx.Request.QueryString("SSOkey")
+            If ctx.Request.Url.AbsolutePath = "/PortalSSO/CheckKey" Then
+                For Each line In File.ReadAllLines(keysFile)
+                    Dim p = line.Split(" "c, 2)
+                    If Not line.StartsWith("#") AndAlso p.Length = 2 AndAlso p(0) = key Then answer = Convert.ToBase64String(Encoding.UTF8.GetBytes(p(1)))
+                Next
+            End If
             ctx.Response.OutputStream.Write(Encoding.ASCII.GetBytes(answer))
             ctx.Response.Close()
         Loop
