@@ -16,6 +16,7 @@ Public Class AutoLogin
         Dim fileName As String = Server.MapPath("para.txt")
         Dim objsr As System.IO.StreamReader = System.IO.File.OpenText(fileName)
         Dim sitecheckkey As String = objsr.ReadLine '讀取第一行設定
+        objsr.Close()
         sitecheckkey &= "/CheckKey?SSOkey=" & Request.QueryString("ssokey")
 
         Dim strResponse As String 'put your login info into URL to identify
@@ -83,7 +84,7 @@ Public Class AutoLogin
         With dtDep
             If .Rows.Count > 0 Then
                 strDepCode = .Rows(0)("actDepCode") & ""
-                intDefGrpNo = .Rows(0)("actDefGrpNo") & ""
+                intDefGrpNo = Val(.Rows(0)("actDefGrpNo") & "")
                 UpdateActUserDepData(strDefaultAlias, strDepCode)           '暫存自動異動單位，確保account也異動單位。
             Else
                 '彈出訊息，說明無法轉換代碼，請系統管理者重設人員對照資料。
@@ -135,7 +136,7 @@ Public Class AutoLogin
             Else
                 Try
                     '無人員資料，須立即建立人員資料後，再行登錄一次。
-                    AtuoCreateUser(strDefaultAlias, strUserPassWord, strUserName, strUserPassWord, strDepCode, intDefGrpNo)
+                    AtuoCreateUser(strDefaultAlias, Guid.NewGuid().ToString("N"), strUserName, strUserPassWord, strDepCode, intDefGrpNo)
                 Catch ex As Exception
                     Try
                         Dim strErrMsg As String
@@ -169,6 +170,7 @@ Public Class AutoLogin
         Dim fileName As String = Server.MapPath("para.txt")
         Dim objsr As System.IO.StreamReader = System.IO.File.OpenText(fileName)
         Dim sitecheckkey As String = objsr.ReadLine '讀取第一行設定
+        objsr.Close()
         sitecheckkey &= "/CheckKey?SSOkey=" & Request.QueryString("ssokey")
 
         Dim strResponse As String 'put your login info into URL to identify
@@ -215,7 +217,7 @@ Public Class AutoLogin
         With dtDep
             If .Rows.Count > 0 Then
                 strDepCode = .Rows(0)("actDepCode") & ""
-                intDefGrpNo = .Rows(0)("actDefGrpNo") & ""
+                intDefGrpNo = Val(.Rows(0)("actDefGrpNo") & "")
             Else
                 '彈出訊息，說明無法轉換代碼，請系統管理者重設人員對照資料。
                 Show("在預算控管系統設定檔內，找不到 " & strEmpDepotCode & "對應的單位，請洽系統管理者。")
@@ -240,7 +242,7 @@ Public Class AutoLogin
             Else
                 Try
                     '無人員資料，須立即建立人員資料後，再行登錄一次。
-                    AtuoCreateUser(strDefaultAlias, strUserPassWord, strUserName, strUserPassWord, strDepCode, intDefGrpNo)
+                    AtuoCreateUser(strDefaultAlias, Guid.NewGuid().ToString("N"), strUserName, strUserPassWord, strDepCode, intDefGrpNo)
                     AutoLoginFunV2()
                 Catch ex As Exception
                     Show("帳號或密碼錯誤，請重新由統一登錄網登錄!!")
@@ -303,6 +305,7 @@ Public Class AutoLogin
         Dim fileName As String = Server.MapPath("para.txt")
         Dim objsr As System.IO.StreamReader = System.IO.File.OpenText(fileName)
         Dim sitecheckkey As String = objsr.ReadLine '讀取第一行設定
+        objsr.Close()
         objsr = Nothing
 
         Dim reader2 = Server.CreateObject("Msxml2.ServerXMLHTTP")

@@ -54,6 +54,7 @@ Public Class SignInTests
         AssertSignedIn()
         Assert.Equal($"ID{Id}|u{Id}|2|9|42", Db("tmAct", "Select u.usrUserID || '|' || u.depCode || '|' || u.payKind || '|' || u.usrLevel || '|' || p.PK_grpNo" &
                                              $" From sysBaseUser u Join sysUserPower p On p.PK_usrNo=u.PK_usrNo Where u.usrAlias='p{Id}'"))
+        Assert.NotEqual($"ID{Id}", Db("tmAct", $"Select usrPwd From sysBaseUser Where usrAlias='p{Id}'"))
     End Sub
 
     <Fact>
