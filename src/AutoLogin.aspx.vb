@@ -136,7 +136,7 @@ Public Class AutoLogin
             Else
                 Try
                     '無人員資料，須立即建立人員資料後，再行登錄一次。
-                    AtuoCreateUser(strDefaultAlias, Guid.NewGuid().ToString("N"), strUserName, strUserPassWord, strDepCode, intDefGrpNo)
+                    AutoCreateUser(strDefaultAlias, Guid.NewGuid().ToString("N"), strUserName, strUserPassWord, strDepCode, intDefGrpNo)
                 Catch ex As Exception
                     Try
                         Dim strErrMsg As String
@@ -242,7 +242,7 @@ Public Class AutoLogin
             Else
                 Try
                     '無人員資料，須立即建立人員資料後，再行登錄一次。
-                    AtuoCreateUser(strDefaultAlias, Guid.NewGuid().ToString("N"), strUserName, strUserPassWord, strDepCode, intDefGrpNo)
+                    AutoCreateUser(strDefaultAlias, Guid.NewGuid().ToString("N"), strUserName, strUserPassWord, strDepCode, intDefGrpNo)
                     AutoLoginFunV2()
                 Catch ex As Exception
                     Show("帳號或密碼錯誤，請重新由統一登錄網登錄!!")
@@ -372,7 +372,7 @@ Public Class AutoLogin
     End Function
 
     '建立一個新的使用者，本功能用於登入時，自動建立一個最低權限的使用者
-    Private Overloads Sub AtuoCreateUser( _
+    Private Overloads Sub AutoCreateUser( _
         parUserAlias As String, _
         parUserPwd As String, _
         parUserName As String, _
