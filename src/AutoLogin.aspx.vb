@@ -25,10 +25,10 @@ Public Class AutoLogin
         Dim code As String = func.decode(strResponse) '統一登入網沒有回傳人事代碼
 
         Dim strDefaultAlias As String
-        Dim strUserPassWord As String
+        Dim strUserID As String
         If code.IndexOf("|") > 0 Then 'return code is not null
             strDefaultAlias = code.Split("|")(0)
-            strUserPassWord = code.Split("|")(1)
+            strUserID = code.Split("|")(1)
         Else 'return code is null
             WriteLog(code)
             Response.Write("<script language='javascript'>alert('無此帳號和密碼，請重新由統一登錄網登錄!!');self.close(); </script>")
@@ -136,7 +136,7 @@ Public Class AutoLogin
             Else
                 Try
                     '無人員資料，須立即建立人員資料後，再行登錄一次。
-                    AutoCreateUser(strDefaultAlias, Guid.NewGuid().ToString("N"), strUserName, strUserPassWord, strDepCode, intDefGrpNo)
+                    AutoCreateUser(strDefaultAlias, Guid.NewGuid().ToString("N"), strUserName, strUserID, strDepCode, intDefGrpNo)
                 Catch ex As Exception
                     Try
                         Dim strErrMsg As String
@@ -179,10 +179,10 @@ Public Class AutoLogin
         Dim code As String = func.decode(strResponse) '統一登入網沒有回傳人事代碼
 
         Dim strDefaultAlias As String
-        Dim strUserPassWord As String
+        Dim strUserID As String
         If code.IndexOf("|") > 0 Then 'return code is not null
             strDefaultAlias = code.Split("|")(0)
-            strUserPassWord = code.Split("|")(1)
+            strUserID = code.Split("|")(1)
         Else 'return code is null
             Response.Write("<script language='javascript'>alert('無此帳號和密碼，請重新由統一登錄網登錄!!');self.close(); </script>")
             Exit Sub
@@ -226,12 +226,12 @@ Public Class AutoLogin
         End With
 
 
-        dtCheck = DB.SystemData.DAT.SysDataDT.CheckLogin(strUserPassWord, "", 1, False)
+        dtCheck = DB.SystemData.DAT.SysDataDT.CheckLogin(strUserID, "", 1, False)
         '登入邏輯
 
         Dim dtUserRow As DataRow
 
-        Dim intCheckAcc As Integer = DB.sysMenu.DAT.sysMenuBZ.Login(strUserPassWord, Nothing, DB.sysMenu.DAT.sysMenuDT.ChkPwdType.None, DB.sysMenu.DAT.sysMenuDT.ChkIDType.UserID, True, False, dtUserRow, Nothing)
+        Dim intCheckAcc As Integer = DB.sysMenu.DAT.sysMenuBZ.Login(strUserID, Nothing, DB.sysMenu.DAT.sysMenuDT.ChkPwdType.None, DB.sysMenu.DAT.sysMenuDT.ChkIDType.UserID, True, False, dtUserRow, Nothing)
 
         If intCheckAcc <= 0 Then
 
@@ -242,7 +242,7 @@ Public Class AutoLogin
             Else
                 Try
                     '無人員資料，須立即建立人員資料後，再行登錄一次。
-                    AutoCreateUser(strDefaultAlias, Guid.NewGuid().ToString("N"), strUserName, strUserPassWord, strDepCode, intDefGrpNo)
+                    AutoCreateUser(strDefaultAlias, Guid.NewGuid().ToString("N"), strUserName, strUserID, strDepCode, intDefGrpNo)
                     AutoLoginFunV2()
                 Catch ex As Exception
                     Show("帳號或密碼錯誤，請重新由統一登錄網登錄!!")
