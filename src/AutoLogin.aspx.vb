@@ -41,7 +41,7 @@ Public Class AutoLogin
         Dim intDefGrpNo As Integer
         Dim dtCheck As DataTable = Nothing
         Dim strUserName As String
-        Dim strEmpDepotCode As String
+        Dim strEmpDepCode As String
         Try
             dtUser = GetDALRIVIKPersonalData(strDefaultAlias)
         Catch ex As Exception
@@ -73,14 +73,14 @@ Public Class AutoLogin
                 Show("本帳號無法找到人事基本資料，請洽系統管理者。")
                 Exit Sub
             Else
-                strEmpDepotCode = .Rows(0)("SUBDEPTNUM")
+                strEmpDepCode = .Rows(0)("SUBDEPTNUM")
                 strUserName = .Rows(0)("CN")
             End If
         End With
 
 
         'Return code is not null and User is existed, back to the Web Site
-        dtDep = GetActExchangeDepData(strEmpDepotCode)
+        dtDep = GetActExchangeDepData(strEmpDepCode)
         With dtDep
             If .Rows.Count > 0 Then
                 strDepCode = .Rows(0)("actDepCode") & ""
@@ -93,13 +93,13 @@ Public Class AutoLogin
                     strErrMsg = "======================================" & vbCrLf & _
                                 "帳號：" & strDefaultAlias & "】" & vbCrLf & _
                                 "密碼：******】" & vbCrLf & _
-                                "人事系統單位代碼：" & strEmpDepotCode & vbCrLf & _
+                                "人事系統單位代碼：" & strEmpDepCode & vbCrLf & _
                                 "======================================" & vbCrLf
                     WriteLog(strErrMsg)
                 Catch ex As Exception
 
                 End Try
-                Show("在預算控管系統設定檔內，找不到 " & strEmpDepotCode & "對應的單位，請洽系統管理者。")
+                Show("在預算控管系統設定檔內，找不到 " & strEmpDepCode & "對應的單位，請洽系統管理者。")
                 Exit Sub
             End If
         End With
@@ -143,7 +143,7 @@ Public Class AutoLogin
                         strErrMsg = "======================================" & vbCrLf & _
                                     "帳號：" & strDefaultAlias & "】" & vbCrLf & _
                                     "密碼：******】" & vbCrLf & _
-                                    "人事系統單位代碼：" & strEmpDepotCode & vbCrLf & _
+                                    "人事系統單位代碼：" & strEmpDepCode & vbCrLf & _
                                     "姓名：" & strUserName & vbCrLf & _
                                     "GBCE單位代碼：" & strDepCode & vbCrLf & _
                                     "======================================" & vbCrLf
@@ -194,7 +194,7 @@ Public Class AutoLogin
         Dim intDefGrpNo As Integer
         Dim dtCheck As DataTable = Nothing
         Dim strUserName As String
-        Dim strEmpDepotCode As String
+        Dim strEmpDepCode As String
         Try
             dtUser = GetDALRIVIKPersonalData(strDefaultAlias)
         Catch ex As Exception
@@ -206,21 +206,21 @@ Public Class AutoLogin
                 Show("本帳號無法找到人事基本資料，請洽系統管理者。")
                 Exit Sub
             Else
-                strEmpDepotCode = .Rows(0)("SUBDEPTNUM")
+                strEmpDepCode = .Rows(0)("SUBDEPTNUM")
                 strUserName = .Rows(0)("CN")
             End If
         End With
 
 
         'Return code is not null and User is existed, back to the Web Site
-        dtDep = GetActExchangeDepData(strEmpDepotCode)
+        dtDep = GetActExchangeDepData(strEmpDepCode)
         With dtDep
             If .Rows.Count > 0 Then
                 strDepCode = .Rows(0)("actDepCode") & ""
                 intDefGrpNo = Val(.Rows(0)("actDefGrpNo") & "")
             Else
                 '彈出訊息，說明無法轉換代碼，請系統管理者重設人員對照資料。
-                Show("在預算控管系統設定檔內，找不到 " & strEmpDepotCode & "對應的單位，請洽系統管理者。")
+                Show("在預算控管系統設定檔內，找不到 " & strEmpDepCode & "對應的單位，請洽系統管理者。")
                 Exit Sub
             End If
         End With
