@@ -407,24 +407,24 @@ Public Class AutoLogin
     '取得欄位最大流水號，並且加1
     Private Function GetUserSerialNo(Optional parSqlCm As SqlClient.SqlCommand = Nothing) As String
         Dim sql As String
-        Dim intNewNo As String
+        Dim strNewNo As String
         sql = "Select Max(PK_usrNo) as MaxID from sysBaseUser"
         If parSqlCm Is Nothing Then
-            intNewNo = GetDbVal(sql, Nothing, Nothing, Nothing, -1)
+            strNewNo = GetDbVal(sql, Nothing, Nothing, Nothing, -1)
         Else
             With parSqlCm
                 .CommandType = CommandType.Text
                 .CommandText = sql
-                intNewNo = .ExecuteScalar & ""
+                strNewNo = .ExecuteScalar & ""
             End With
         End If
 
-        If intNewNo = "" Then
-            intNewNo = "1"
+        If strNewNo = "" Then
+            strNewNo = "1"
         Else
-            intNewNo = CDbl(intNewNo) + 1
+            strNewNo = CDbl(strNewNo) + 1
         End If
-        GetUserSerialNo = intNewNo
+        GetUserSerialNo = strNewNo
 
     End Function
 
