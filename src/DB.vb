@@ -6,7 +6,7 @@ Namespace Global.DB.SystemData.DAT
             Dim sql As String = "Select u.PK_usrNo, u.usrAlias, u.usrName, u.payCode, u.usrLevel, u.usrDefYear, u.usrDefMonth" &
                 ", u.depCode As DepCode, d.dptName As DepName, u.usrTeamCode, t.teaName" &
                 " From sysBaseUser u Left Join basDep d On d.dptCode=u.depCode Left Join basTeam t On t.teaCode=u.usrTeamCode" &
-                " Where u." & If(parIDType = 1, "usrUserID", "usrAlias") & "=@id"
+                " Where u." & If(parIDType = sysMenu.DAT.sysMenuDT.ChkIDType.UserID, "usrUserID", "usrAlias") & "=@id"
             cm.Parameters.AddWithValue("@id", parID)
             If parCheckPwd Then
                 sql &= " And u.usrPwd=@pwd"
